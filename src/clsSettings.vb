@@ -79,7 +79,7 @@ Public Class clsSettings
             RegKey.SetValue(cIgnoreTV, IgnoreTV.ToString, RegistryValueKind.String)
             RegKey.SetValue(cIgnoreSameParent, IgnoreSameParent.ToString, RegistryValueKind.String)
             RegKey.SetValue(cMaxYearDiff, MaxYearDiff, RegistryValueKind.DWord)
-            RegKey.SetValue(cNoParents, NoParents, RegistryValueKind.String)
+            RegKey.SetValue(cNoParents, NoParents.ToString, RegistryValueKind.String)
             RegKey.SetValue(cColumnOrder, String.Join(",", ColumnOrder))
             RegKey.SetValue(cExportPath, ExportPath, Microsoft.Win32.RegistryValueKind.String)
             SaveColumns()
