@@ -810,6 +810,20 @@ Public Class ucResult
     Private Sub ucResult_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Kontextüberschreibung
         grdResult.ContextMenu = Nothing
+        Try
+            ' The columns take the saved order; names the grid lacks are skipped, and columns the
+            ' order does not name stay after the others.
+            Dim Position As Integer = 0
+            For Each Name As String In clsSettings.ColumnOrder
+                Dim gc As GridColumn = grdResult.Columns(Name)
+                If gc IsNot Nothing Then
+                    grdResult.Columns.Move(grdResult.Columns.IndexOf(gc), Position)
+                    Position += 1
+                End If
+            Next
+        Catch ex As Exception
+            ShowError(ex)
+        End Try
     End Sub
 
 End Class
