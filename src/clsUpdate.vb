@@ -72,17 +72,19 @@ Public Class clsUpdate
             End Try
 
 
-            Dim reader As New StreamReader(sr)
-            While reader.Peek >= 0
-                ' Split with no arguments splits on whitespace, so only two-token lines are kept,
-                ' e.g. "DoubleDips 2.1.0". A duplicate name makes Add throw; the error is shown
-                ' and Retval keeps any earlier True.
-                Dim row() As String = reader.ReadLine.Split
-                If row.Count = 2 Then
-                    dict.Add(row(0), row(1))
-                    Retval = True
-                End If
-            End While
+            ' Closing the reader closes the response stream and so releases the connection.
+            Using reader As New StreamReader(sr)
+                While reader.Peek >= 0
+                    ' Split with no arguments splits on whitespace, so only two-token lines are kept,
+                    ' e.g. "DoubleDips 2.1.0". A duplicate name makes Add throw; the error is shown
+                    ' and Retval keeps any earlier True.
+                    Dim row() As String = reader.ReadLine.Split
+                    If row.Count = 2 Then
+                        dict.Add(row(0), row(1))
+                        Retval = True
+                    End If
+                End While
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try

@@ -147,7 +147,7 @@ Public Class ucResult
             ' profile. eColumns follows the table's column order, and Select sits at position 3 in
             ' both the table and the grid.
             If e.RowColumnIndex.ColumnIndex = eColumns.Select Then Return
-            SelectProfile(m_MainTable.Rows(grdResult.SelectedIndex)("ID"))
+            SelectProfile(CType(grdResult.View.Records(grdResult.SelectedIndex).Data, DataRowView)("ID"))
         Catch ex As Exception
             ShowError(ex)
         End Try
@@ -167,7 +167,7 @@ Public Class ucResult
             ' Index 3 is the Select column in table order. A null there becomes False so that
             ' SaveFlagSet's CBool and the "Select = True" filter see a real Boolean.
             If TypeOf rowValues(3) Is DBNull Then
-                m_MainTable.Rows(rowIndex)(3) = False
+                CType(g.View.Records(rowIndex).Data, DataRowView).Row(3) = False
             End If
         Catch ex As Exception
             ShowError(ex)
@@ -244,8 +244,9 @@ Public Class ucResult
         Try
             Dim blnFound As Boolean = False
 
-            For i = StartIndex To m_MainTable.Rows.Count - 1
-                With m_MainTable.Rows(i)
+            ' The rows are walked as the grid shows them, so i is the grid's index.
+            For i = StartIndex To grdResult.View.Records.Count - 1
+                With CType(grdResult.View.Records(i).Data, DataRowView)
                     ' Both sides are lowercased, so the search ignores case as long as the caller
                     ' lowercases Searched.
                     Dim Title As String = CStr(.Item("Title")).ToLower
@@ -266,7 +267,7 @@ Public Class ucResult
 
             If Not blnFound Then
                 txtSearch.Background = Brushes.Pink
-                i = 0
+                i = -1
             End If
 
         Catch ex As Exception
@@ -274,7 +275,7 @@ Public Class ucResult
         End Try
 
         ' Returns the position just after the hit, so the next Enter finds the following match. A
-        ' miss turns the box pink and resets i to 0.
+        ' miss turns the box pink and returns 0, so the next Enter starts again at the first row.
         Return i + 1
     End Function
 
@@ -289,7 +290,7 @@ Public Class ucResult
                 Static NewStart As Integer = grdResult.SelectedIndex + 1
 
                 ' Wraps to the top once the last row has been passed.
-                If NewStart = m_MainTable.Rows.Count Then NewStart = 0
+                If NewStart = grdResult.View.Records.Count Then NewStart = 0
 
                 NewStart = Search(txtSearch.Text.ToLower, NewStart)
 

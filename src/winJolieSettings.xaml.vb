@@ -47,9 +47,9 @@ Public Class winJolieSettings
             clsError.ShowError(ex)
         End Try
 
-        ' Setting DialogResult closes the window, so it also closes after failed checks or an
-        ' exception. False means nothing was saved.
-        Me.DialogResult = blnWorking
+        ' Setting DialogResult closes the window, so it is set only once the settings are saved.
+        ' After failed checks or an exception the dialog stays open for the user to correct.
+        If blnWorking Then Me.DialogResult = True
 
     End Sub
 

@@ -54,8 +54,8 @@ Public Class winError
             Dim strEmail As String = "errors@developer.example"
             Dim strSubject As String = $"Error in {txtProgram.Text}"
             ' %0D%0A is the URL-encoded CR LF, so the body keeps its line breaks in the mailto
-            ' link.
-            Dim strBody As String = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbCrLf, "%0D%0A")}"
+            ' link. The filtered error text separates its lines with bare LFs.
+            Dim strBody As String = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbLf, "%0D%0A")}"
 
             Process.Start($"mailto:{strEmail}?subject={strSubject}&body={strBody}")
         Catch ex As Exception

@@ -61,9 +61,9 @@ Namespace Syncfusion.UI.Xaml.Grid
             m_Items = Items
         End Sub
 
-        Public ReadOnly Property Records(index As Integer) As Record
+        Public ReadOnly Property Records As List(Of Record)
             Get
-                Return New Record With {.Data = m_Items(index)}
+                Return m_Items.Cast(Of Object).Select(Function(o) New Record With {.Data = o}).ToList
             End Get
         End Property
     End Class
