@@ -245,8 +245,9 @@ Public Class ucResult
             Dim blnFound As Boolean = False
 
             ' The rows are walked as the grid shows them, so i is the grid's index.
-            For i = StartIndex To grdResult.View.Records.Count - 1
-                With CType(grdResult.View.Records(i).Data, DataRowView)
+            Dim Records = grdResult.View.Records
+            For i = StartIndex To Records.Count - 1
+                With CType(Records(i).Data, DataRowView)
                     ' Both sides are lowercased, so the search ignores case as long as the caller
                     ' lowercases Searched.
                     Dim Title As String = CStr(.Item("Title")).ToLower
