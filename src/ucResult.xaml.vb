@@ -162,12 +162,12 @@ Public Class ucResult
             ' before the view is read.
             Dim rowIndex As Integer = GridIndexResolver.ResolveToRecordIndex(g, e.RowColumnIndex.RowIndex)
 
-            Dim rowValues As Object() = CType(g.View.Records(rowIndex).Data, DataRowView).Row.ItemArray
+            Dim Row As DataRow = CType(g.View.Records(rowIndex).Data, DataRowView).Row
 
-            ' Index 3 is the Select column in table order. A null there becomes False so that
-            ' SaveFlagSet's CBool and the "Select = True" filter see a real Boolean.
-            If TypeOf rowValues(3) Is DBNull Then
-                CType(g.View.Records(rowIndex).Data, DataRowView).Row(3) = False
+            ' A null Select becomes False so that SaveFlagSet's CBool and the "Select = True"
+            ' filter see a real Boolean.
+            If TypeOf Row(eColumns.Select) Is DBNull Then
+                Row(eColumns.Select) = False
             End If
         Catch ex As Exception
             ShowError(ex)
