@@ -570,11 +570,11 @@ Public Class ucResult
             Dim strSet1 As String = ProfilePrimary.BoxSetParent
             Dim strSet2 As String = ProfileSecondary.BoxSetParent
 
-            Dim blnTrue As Boolean
-            blnTrue = strSet1 = String.Empty AndAlso strSet2 = String.Empty
+            Dim blnNoBoxSets As Boolean
+            blnNoBoxSets = strSet1 = String.Empty AndAlso strSet2 = String.Empty
 
             ' This is true only when both profiles have the same non-empty box-set parent.
-            If Not (strSet1 <> strSet2 OrElse blnTrue) Then
+            If Not (strSet1 <> strSet2 OrElse blnNoBoxSets) Then
                 If clsSettings.IgnoreSameParent Then IsMatch = False
             End If
 

@@ -26,12 +26,12 @@ Public Class winAbout
         Try
             ' Get version
             Dim fi As FileInfo = New FileInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
-            Dim date1 As Date = fi.LastWriteTime
+            Dim BuildDate As Date = fi.LastWriteTime
 
             txtProgram.Text = My.Application.Info.ProductName
 
             Dim ver = My.Application.Info.Version
-            txtVersion.Text = $"Version {ver.Major}.{ver.Minor}.{ver.Build} {date1.ToShortDateString}"
+            txtVersion.Text = $"Version {ver.Major}.{ver.Minor}.{ver.Build} {BuildDate.ToShortDateString}"
             ver = Nothing
 
             txtCopyright.Text = My.Application.Info.Copyright
